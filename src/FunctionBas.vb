@@ -246,8 +246,8 @@ Public Class FunctionBas
             Dim smtp As New SmtpClient()
             smtp.UseDefaultCredentials = False
             smtp.Credentials = New System.Net.NetworkCredential("noreply@mailer.example", "<smtp-password>")
-            smtp.Host = "smtp.mailer.example"
-            smtp.Port = 587
+            smtp.Host = My.Settings.SmtpHost
+            smtp.Port = My.Settings.SmtpPort
             smtp.EnableSsl = False
             Dim mail As New System.Net.Mail.MailMessage
             With mail
@@ -279,7 +279,7 @@ Public Class FunctionBas
             Return RetVal
         Catch ex As Exception
 
-            ExecuteCommand("Update Reportschedulers set Message='" & CleanString(ex.ToString) & "' where IDSchedule='" & CleanString(IDSchedule) & "'", MyClient)
+            ExecuteCommand("Update Reportschedulers set Message='" & CleanString(ex.ToString) & "' where IDReportschedulers='" & CleanString(IDSchedule) & "'", MyClient)
         End Try
 
     End Function

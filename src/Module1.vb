@@ -570,7 +570,7 @@ Module Module1
 
                 ' The export URL prefix is replaced with the local export folder, so the mail step
                 ' gets a file path. A return without that prefix passes through unchanged.
-                Tools.SendMail(MailGroup, MailBCC, "Please view a " & ReportType & " scheduled report from PelleRio Portal" & "<br>" & "Regards,", "PelleRio " & ReportName & " for Site: " & Site, IDSchedule, MyClient, ret.Replace("http://192.168.10.21:81/Exports/", "D:\Projects\VelraNo\Exports\"))
+                Tools.SendMail(MailGroup, MailBCC, "Please view a " & ReportType & " scheduled report from PelleRio Portal" & "<br>" & "Regards,", "PelleRio " & ReportName & " for Site: " & Site, IDSchedule, MyClient, ret.Replace("http://192.168.10.21:81/Exports/", "D:\Projects\ActiveTrack\Exports\"))
                 ' Sent=1 keeps the row out of later passes until its reset query clears it.
                 ' One-offs are never reset, since both resets require Once=0.
                 Tools.ExecuteCommand("Update Reportschedulers set Sent=1,Message='-',SentTime='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',Progress='0' where IDReportschedulers='" & IDSchedule & "'", MyClient)

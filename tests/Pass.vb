@@ -41,8 +41,18 @@ Friend Module Pass
         Return {Rs.Fields("Sent").Value, Rs.Fields("Message").Value, Rs.Fields("Progress").Value}
     End Function
 
+    ''' <summary>The path of the title's export.</summary>
+    Function ExportFile(Title As String) As String
+        Return Directory.GetFiles(Work, "D:\Projects\ActiveTrack\Exports\" & Title.Replace(" ", "_") & "_*.pdf").Single()
+    End Function
+
     ''' <summary>The lines of the title's export.</summary>
     Function Export(Title As String) As String()
-        Return File.ReadAllLines(Directory.GetFiles(Work, "D:\Projects\ActiveTrack\Exports\" & Title.Replace(" ", "_") & "_*.pdf").Single())
+        Return File.ReadAllLines(ExportFile(Title))
+    End Function
+
+    ''' <summary>The whole text of the one mail in the SMTP receiver's maildir whose subject names the title.</summary>
+    Function Mail(Title As String) As String
+        Return Directory.GetFiles(Path.Combine(Work, "mail", "new")).Select(Function(F) File.ReadAllText(F)).Single(Function(Text) Text.Contains(" " & Title & " for Site: "))
     End Function
 End Module

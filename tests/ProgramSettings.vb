@@ -15,7 +15,7 @@ Friend Module ProgramSettings
             Dim Group = ConfigurationManager.OpenExeConfiguration(Program.Location).GetSectionGroup("applicationSettings")
             Dim Settings = CType(Program.GetType("ReportScheduling.My.MySettings").GetProperty("Default").GetValue(Nothing), ApplicationSettingsBase)
             For Each Setting As SettingElement In CType(Group.Sections("ReportScheduling.My.MySettings"), ClientSettingsSection).Settings
-                Settings(Setting.Name) = Setting.Value.ValueXml.InnerText
+                Settings(Setting.Name) = Convert.ChangeType(Setting.Value.ValueXml.InnerText, Settings.Properties(Setting.Name).PropertyType)
             Next
             Loaded = True
         End SyncLock
