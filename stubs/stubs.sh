@@ -9,9 +9,13 @@ top=$(cd "$(dirname "$0")/.." && pwd)
 work=$top/work
 mkdir -p "$work"
 
-stop() {
+end_started() {
   [ -f "$work/pids" ] && kill $(cat "$work/pids") 2>/dev/null || true
   rm -f "$work/pids"
+}
+
+stop() {
+  end_started
   if [ -f "$work/mariadb.started" ]; then service mariadb stop >/dev/null; rm -f "$work/mariadb.started"; fi
 }
 
@@ -21,7 +25,7 @@ wait_port() {
 }
 
 start() {
-  [ -f "$work/pids" ] && kill $(cat "$work/pids") 2>/dev/null || true
+  end_started
   gcc -shared -fPIC -Wl,-soname,libuser32.so -o "$top/stubs/win32/libuser32.so" "$top/stubs/win32/win32.c"
   dotnet build -nologo -v q "$top/stubs/SiloFunctions/SiloFunctions.vbproj" >/dev/null
   if ! mariadb-admin ping >/dev/null 2>&1; then service mariadb start >/dev/null; touch "$work/mariadb.started"; fi

@@ -36,7 +36,7 @@ Namespace CrystalReports.Engine
         Private ReadOnly Fields As New Dictionary(Of String, ParameterField)
 
         Public Sub Load(Path As String)
-            Declared = File.ReadAllLines(Path)
+            Declared = File.ReadAllLines(Path).Select(Function(Line) Line.Trim()).Where(Function(Line) Line <> "").ToArray()
             FileName = Path
         End Sub
 
@@ -53,8 +53,8 @@ Namespace CrystalReports.Engine
         Public Sub ExportToDisk(FormatType As [Shared].ExportFormatType, Path As String)
             If FileName Is Nothing Then Throw New InvalidOperationException("Load report failed.")
             For Each Name In Declared
-                If Name.Trim() <> "" AndAlso ParameterFields(Name.Trim()).CurrentValues.Values.Count = 0 Then
-                    Throw New InvalidOperationException("Missing parameter values: " & Name.Trim())
+                If ParameterFields(Name).CurrentValues.Values.Count = 0 Then
+                    Throw New InvalidOperationException("Missing parameter values: " & Name)
                 End If
             Next
             Dim Lines As New List(Of String) From {"Report: " & FileName, "Format: " & FormatType.ToString()}
