@@ -1,5 +1,5 @@
--- The tables the report schedules are read from and written to. Columns that a pass reads into a
--- String are NOT NULL with a default.
+-- The tables the report schedules are read from and written to. A Parm/Value slot left unused is
+-- NULL.
 CREATE TABLE IF NOT EXISTS ReportsView (
   IDReport INT AUTO_INCREMENT PRIMARY KEY,
   Title VARCHAR(200) NOT NULL DEFAULT '',
@@ -10,18 +10,18 @@ CREATE TABLE IF NOT EXISTS ScheduledReports (
   IDSchedule INT AUTO_INCREMENT PRIMARY KEY,
   IDReport INT NOT NULL,
   ReportType VARCHAR(50) NOT NULL DEFAULT '',
-  Parm1 VARCHAR(50) NOT NULL DEFAULT '',
-  Value1 VARCHAR(200) NOT NULL DEFAULT '',
-  Parm2 VARCHAR(50) NOT NULL DEFAULT '',
-  Value2 VARCHAR(200) NOT NULL DEFAULT '',
-  Parm3 VARCHAR(50) NOT NULL DEFAULT '',
-  Value3 VARCHAR(200) NOT NULL DEFAULT '',
-  Parm4 VARCHAR(50) NOT NULL DEFAULT '',
-  Value4 VARCHAR(200) NOT NULL DEFAULT '',
-  Parm5 VARCHAR(50) NOT NULL DEFAULT '',
-  Value5 VARCHAR(200) NOT NULL DEFAULT '',
-  Parm6 VARCHAR(50) NOT NULL DEFAULT '',
-  Value6 VARCHAR(200) NOT NULL DEFAULT '',
+  Parm1 VARCHAR(50),
+  Value1 VARCHAR(200),
+  Parm2 VARCHAR(50),
+  Value2 VARCHAR(200),
+  Parm3 VARCHAR(50),
+  Value3 VARCHAR(200),
+  Parm4 VARCHAR(50),
+  Value4 VARCHAR(200),
+  Parm5 VARCHAR(50),
+  Value5 VARCHAR(200),
+  Parm6 VARCHAR(50),
+  Value6 VARCHAR(200),
   Days INT NOT NULL DEFAULT 0,
   TotalDays INT NOT NULL DEFAULT 0,
   Site VARCHAR(200) NOT NULL DEFAULT ''

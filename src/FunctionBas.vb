@@ -64,7 +64,7 @@ Public Class FunctionBas
         DES.Key = hashMD5.ComputeHash(ASCIIEncoding.ASCII.GetBytes(sKey))
         DES.Mode = CipherMode.ECB
         Dim DESEncrypter As ICryptoTransform = DES.CreateEncryptor
-        Dim Buffer As Byte() = ASCIIEncoding.ASCII.GetBytes(sIn)
+        Dim Buffer As Byte() = Encoding.UTF8.GetBytes(sIn)
         Return Convert.ToBase64String(DESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
     End Function
 
@@ -75,7 +75,7 @@ Public Class FunctionBas
         DES.Mode = CipherMode.ECB
         Dim DESDEcrypter As ICryptoTransform = DES.CreateDecryptor
         Dim Buffer As Byte() = Convert.FromBase64String(sOut)
-        Return ASCIIEncoding.ASCII.GetString(DESDEcrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
+        Return Encoding.UTF8.GetString(DESDEcrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
     End Function
 
     Function RecordsetFromXMLString(sXML As String, MySQL As String) As ADODB.Recordset
@@ -194,11 +194,11 @@ Public Class FunctionBas
 
                     If PN = "FromDate" Then
                         Dim dt As Date = PV
-                        CrystalReport.ParameterFields(PN).CurrentValues.AddValue(PV)
+                        CrystalReport.ParameterFields(PN).CurrentValues.AddValue(dt)
                     Else
                         If PN = "EndDate" Then
                             Dim dt As Date = PV
-                            CrystalReport.ParameterFields(PN).CurrentValues.AddValue(PV)
+                            CrystalReport.ParameterFields(PN).CurrentValues.AddValue(dt)
                         Else
                             If Left(PN, 2) = "ID" Then
                                 Dim dt As Double = PV
@@ -224,11 +224,12 @@ Public Class FunctionBas
                     System.IO.Directory.CreateDirectory("D:\Projects\ActiveTrack\Exports")
                 End If
                 CrystalReport.ExportToDisk(crFormatTypeOption, ExportPath)
-                CrystalReport.Close()
-                CrystalReport.Dispose()
-                ReturnText = "http://192.168.10.21:81/Exports/" & FileName & ".pdf"
+                If ReturnText = "" Then ReturnText = "http://192.168.10.21:81/Exports/" & FileName & ".pdf"
             Catch ex As Exception
                 ReturnText = ReturnText & "REPORT ERROR 10 " & ex.Message
+            Finally
+                CrystalReport.Close()
+                CrystalReport.Dispose()
             End Try
 
         Catch ex As Exception
@@ -276,10 +277,13 @@ Public Class FunctionBas
             Catch ex As Exception
                 RetVal = ex.Message
             End Try
+            mail.Dispose()
+            smtp.Dispose()
             Return RetVal
         Catch ex As Exception
 
             ExecuteCommand("Update Reportschedulers set Message='" & CleanString(ex.ToString) & "' where IDReportschedulers='" & CleanString(IDSchedule) & "'", MyClient)
+            Return ex.ToString
         End Try
 
     End Function

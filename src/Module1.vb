@@ -82,24 +82,24 @@ Module Module1
                 Dim MailGroup = ""
                 Dim Site = ""
                 Do While Not Rs.EOF
-                    ReportName = Rs.Fields("Title").Value
-                    MailBCC = Rs.Fields("MailBCC").Value
-                    Parm1 = Rs.Fields("Parm1").Value
-                    Value1 = Rs.Fields("Value1").Value
-                    Parm2 = Rs.Fields("Parm2").Value
-                    Value2 = Rs.Fields("Value2").Value
-                    Parm3 = Rs.Fields("Parm3").Value
-                    Value3 = Rs.Fields("Value3").Value
-                    Parm4 = Rs.Fields("Parm4").Value
-                    Value4 = Rs.Fields("Value4").Value
-                    Parm5 = Rs.Fields("Parm5").Value
-                    Value5 = Rs.Fields("Value5").Value
-                    Parm6 = Rs.Fields("Parm6").Value
-                    Value6 = Rs.Fields("Value6").Value
-                    Days = Rs.Fields("Days").Value
-                    TotalDays = Rs.Fields("TotalDays").Value
-                    MailGroup = Rs.Fields("MailGroup").Value
-                    Site = Rs.Fields("Site").Value
+                    ReportName = Rs.Fields("Title").Value & ""
+                    MailBCC = Rs.Fields("MailBCC").Value & ""
+                    Parm1 = Rs.Fields("Parm1").Value & ""
+                    Value1 = Rs.Fields("Value1").Value & ""
+                    Parm2 = Rs.Fields("Parm2").Value & ""
+                    Value2 = Rs.Fields("Value2").Value & ""
+                    Parm3 = Rs.Fields("Parm3").Value & ""
+                    Value3 = Rs.Fields("Value3").Value & ""
+                    Parm4 = Rs.Fields("Parm4").Value & ""
+                    Value4 = Rs.Fields("Value4").Value & ""
+                    Parm5 = Rs.Fields("Parm5").Value & ""
+                    Value5 = Rs.Fields("Value5").Value & ""
+                    Parm6 = Rs.Fields("Parm6").Value & ""
+                    Value6 = Rs.Fields("Value6").Value & ""
+                    Days = Rs.Fields("Days").Value & ""
+                    TotalDays = Rs.Fields("TotalDays").Value & ""
+                    MailGroup = Rs.Fields("MailGroup").Value & ""
+                    Site = Rs.Fields("Site").Value & ""
                     ' Once "1" makes GetReport use FromDate exactly as stored.
                     GetReport(MyClient, ReportName, MailBCC, Parm1, Value1, Parm2, Value2, Parm3, Value3, Parm4, Value4, Parm5, Value5, Parm6, Value6, Rs.Fields("IDReportschedulers").Value, Days, "1", TotalDays, MailGroup, Site)
                     Rs.MoveNext()
@@ -135,24 +135,24 @@ Module Module1
                 Dim MailGroup = ""
                 Dim Site = ""
                 Do While Not Rs.EOF
-                    ReportName = Rs.Fields("Title").Value
-                    MailBCC = Rs.Fields("MailBCC").Value
-                    Parm1 = Rs.Fields("Parm1").Value
-                    Value1 = Rs.Fields("Value1").Value
-                    Parm2 = Rs.Fields("Parm2").Value
-                    Value2 = Rs.Fields("Value2").Value
-                    Parm3 = Rs.Fields("Parm3").Value
-                    Value3 = Rs.Fields("Value3").Value
-                    Parm4 = Rs.Fields("Parm4").Value
-                    Value4 = Rs.Fields("Value4").Value
-                    Parm5 = Rs.Fields("Parm5").Value
-                    Value5 = Rs.Fields("Value5").Value
-                    Parm6 = Rs.Fields("Parm6").Value
-                    Value6 = Rs.Fields("Value6").Value
-                    Days = Rs.Fields("Days").Value
-                    TotalDays = Rs.Fields("TotalDays").Value
-                    MailGroup = Rs.Fields("MailGroup").Value
-                    Site = Rs.Fields("Site").Value
+                    ReportName = Rs.Fields("Title").Value & ""
+                    MailBCC = Rs.Fields("MailBCC").Value & ""
+                    Parm1 = Rs.Fields("Parm1").Value & ""
+                    Value1 = Rs.Fields("Value1").Value & ""
+                    Parm2 = Rs.Fields("Parm2").Value & ""
+                    Value2 = Rs.Fields("Value2").Value & ""
+                    Parm3 = Rs.Fields("Parm3").Value & ""
+                    Value3 = Rs.Fields("Value3").Value & ""
+                    Parm4 = Rs.Fields("Parm4").Value & ""
+                    Value4 = Rs.Fields("Value4").Value & ""
+                    Parm5 = Rs.Fields("Parm5").Value & ""
+                    Value5 = Rs.Fields("Value5").Value & ""
+                    Parm6 = Rs.Fields("Parm6").Value & ""
+                    Value6 = Rs.Fields("Value6").Value & ""
+                    Days = Rs.Fields("Days").Value & ""
+                    TotalDays = Rs.Fields("TotalDays").Value & ""
+                    MailGroup = Rs.Fields("MailGroup").Value & ""
+                    Site = Rs.Fields("Site").Value & ""
                     GetReport(MyClient, ReportName, MailBCC, Parm1, Value1, Parm2, Value2, Parm3, Value3, Parm4, Value4, Parm5, Value5, Parm6, Value6, Rs.Fields("IDReportschedulers").Value, Days, "0", TotalDays, MailGroup, Site)
                     Rs.MoveNext()
                 Loop
@@ -184,24 +184,24 @@ Module Module1
                 Dim MailGroup = ""
                 Dim Site = ""
                 Do While Not Rs.EOF
-                    ReportName = Rs.Fields("Title").Value
-                    MailBCC = Rs.Fields("MailBCC").Value
-                    Parm1 = Rs.Fields("Parm1").Value
-                    Value1 = Rs.Fields("Value1").Value
-                    Parm2 = Rs.Fields("Parm2").Value
-                    Value2 = Rs.Fields("Value2").Value
-                    Parm3 = Rs.Fields("Parm3").Value
-                    Value3 = Rs.Fields("Value3").Value
-                    Parm4 = Rs.Fields("Parm4").Value
-                    Value4 = Rs.Fields("Value4").Value
-                    Parm5 = Rs.Fields("Parm5").Value
-                    Value5 = Rs.Fields("Value5").Value
-                    Parm6 = Rs.Fields("Parm6").Value
-                    Value6 = Rs.Fields("Value6").Value
-                    Days = Rs.Fields("Days").Value
-                    TotalDays = Rs.Fields("TotalDays").Value
-                    MailGroup = Rs.Fields("MailGroup").Value
-                    Site = Rs.Fields("Site").Value
+                    ReportName = Rs.Fields("Title").Value & ""
+                    MailBCC = Rs.Fields("MailBCC").Value & ""
+                    Parm1 = Rs.Fields("Parm1").Value & ""
+                    Value1 = Rs.Fields("Value1").Value & ""
+                    Parm2 = Rs.Fields("Parm2").Value & ""
+                    Value2 = Rs.Fields("Value2").Value & ""
+                    Parm3 = Rs.Fields("Parm3").Value & ""
+                    Value3 = Rs.Fields("Value3").Value & ""
+                    Parm4 = Rs.Fields("Parm4").Value & ""
+                    Value4 = Rs.Fields("Value4").Value & ""
+                    Parm5 = Rs.Fields("Parm5").Value & ""
+                    Value5 = Rs.Fields("Value5").Value & ""
+                    Parm6 = Rs.Fields("Parm6").Value & ""
+                    Value6 = Rs.Fields("Value6").Value & ""
+                    Days = Rs.Fields("Days").Value & ""
+                    TotalDays = Rs.Fields("TotalDays").Value & ""
+                    MailGroup = Rs.Fields("MailGroup").Value & ""
+                    Site = Rs.Fields("Site").Value & ""
                     ' Only weekly rows are marked in progress before generation. GetReport's
                     ' closing update sets Progress back to '0' on both success and reported error.
                     Tools.ExecuteCommand("Update Reportschedulers set Message='-',SentTime='',Progress='1' where IDReportschedulers='" & Rs.Fields("IDReportschedulers").Value & "'", MyClient)
@@ -220,7 +220,7 @@ Module Module1
     ''' Builds parallel ';'-separated name and value lists from up to six Parm/Value slots, in slot
     ''' order. Slots whose Parm is not one of the names below add nothing. Days 0 means daily, 7
     ''' means weekly, anything else means monthly. Any exception, including CInt on a non-numeric
-    ''' TotalDays or Days, ends the call without updating the row.
+    ''' TotalDays or Days, ends the call, and its message goes to the row as for a failed report.
     ''' </summary>
     Private Sub GetReport(ByVal MyClient As String, ByVal ReportName As String, ByVal MailBCC As String, ByVal Parm1 As String, ByVal Value1 As String, ByVal Parm2 As String, ByVal Value2 As String, ByVal Parm3 As String, ByVal Value3 As String, ByVal Parm4 As String, ByVal Value4 As String, ByVal Parm5 As String, ByVal Value5 As String, ByVal Parm6 As String, ByVal Value6 As String, ByVal IDSchedule As String, ByVal Days As String, ByVal Once As String, ByVal TotalDays As String, ByVal MailGroup As String, ByVal Site As String)
         Try
@@ -538,8 +538,7 @@ Module Module1
             End If
 
             ' Trim, then drop the final ';'. If no slot matched, Parms is empty, and Left with
-            ' length -1 throws ArgumentException. The catch below then swallows it, so the row
-            ' gets no status update.
+            ' length -1 throws ArgumentException, which the catch below records on the row.
             Parms = Trim(Parms)
             Vals = Trim(Vals)
 
@@ -570,10 +569,15 @@ Module Module1
 
                 ' The export URL prefix is replaced with the local export folder, so the mail step
                 ' gets a file path. A return without that prefix passes through unchanged.
-                Tools.SendMail(MailGroup, MailBCC, "Please view a " & ReportType & " scheduled report from PelleRio Portal" & "<br>" & "Regards,", "PelleRio " & ReportName & " for Site: " & Site, IDSchedule, MyClient, ret.Replace("http://192.168.10.21:81/Exports/", "D:\Projects\ActiveTrack\Exports\"))
+                Dim Mailed = Tools.SendMail(MailGroup, MailBCC, "Please view a " & ReportType & " scheduled report from PelleRio Portal" & "<br>" & "Regards,", "PelleRio " & ReportName & " for Site: " & Site, IDSchedule, MyClient, ret.Replace("http://192.168.10.21:81/Exports/", "D:\Projects\ActiveTrack\Exports\"))
                 ' Sent=1 keeps the row out of later passes until its reset query clears it.
-                ' One-offs are never reset, since both resets require Once=0.
-                Tools.ExecuteCommand("Update Reportschedulers set Sent=1,Message='-',SentTime='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',Progress='0' where IDReportschedulers='" & IDSchedule & "'", MyClient)
+                ' One-offs are never reset, since both resets require Once=0. A mail that did not
+                ' go out is recorded like a failed report.
+                If Mailed = "OK" Then
+                    Tools.ExecuteCommand("Update Reportschedulers set Sent=1,Message='-',SentTime='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',Progress='0' where IDReportschedulers='" & IDSchedule & "'", MyClient)
+                Else
+                    Tools.ExecuteCommand("Update Reportschedulers set Message='" & Tools.CleanString(Mailed, False, False, False) & "',SentTime='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',Progress='0' where IDReportschedulers='" & IDSchedule & "'", MyClient)
+                End If
             Else
                 ' On failure Sent stays 0 and the error text goes to Message. The row is then
                 ' retried on every pass while it still matches its select; for monthly and weekly
@@ -583,7 +587,7 @@ Module Module1
 
             GC.Collect()
         Catch ex As Exception
-
+            Tools.ExecuteCommand("Update Reportschedulers set Message='" & Tools.CleanString(ex.Message, False, False, False) & "',SentTime='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',Progress='0' where IDReportschedulers='" & IDSchedule & "'", MyClient)
         End Try
     End Sub
 End Module

@@ -10,7 +10,7 @@ Public Class DataTests
     <Fact>
     Public Sub RecordsetCreatorReadsEveryRowByFieldName()
         Dim Title = "Data " & Guid.NewGuid().ToString("N")
-        Assert.Equal("OK", Tools.ExecuteCommand("Insert into ReportsView (Title, Path) values ('" & Title & "', 'a.rpt'), ('" & Title & "', 'b.rpt')"))
+        Assert.Equal("OK", Tools.ExecuteCommand("Insert into ReportsView (Title, Path) values ('" & Title & "', 'a.rpt'), ('" & Title & "', 'bé.rpt')"))
         Dim Rs = Tools.RecordsetCreator("Select [Path] From ReportsView Where Title='" & Title & "' order by [Path]")
         Dim Paths As New List(Of String)
         Do While Not Rs.EOF
@@ -18,7 +18,7 @@ Public Class DataTests
             Rs.MoveNext()
         Loop
         Rs.Close()
-        Assert.Equal({"a.rpt", "b.rpt"}, Paths)
+        Assert.Equal({"a.rpt", "bé.rpt"}, Paths)
     End Sub
 
     <Fact>

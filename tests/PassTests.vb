@@ -19,8 +19,7 @@ Public Class PassTests
         Dim Other = Schedule("FromDate", "Parm1, Value1, Days, Site", "'FromDate', '2020-01-01 06:00:00', 30, 'North'", "MonthDay, Sent, MailGroup", (Today.Day Mod 28) + 1 & ", 1, 'ops@example.com'")
         RunOnce()
         Assert.Equal({"1", "-", "0"}, Row(Due))
-        Dim FromDate = Export(Due).Single(Function(Line) Line.StartsWith("FromDate: ")).Substring(10)
-        Assert.Equal(New Date(Today.Year, Today.Month, 1).AddMonths(-1).AddSeconds(1), CDate(FromDate))
+        Assert.Contains("FromDate: " & New Date(Today.Year, Today.Month, 1).AddMonths(-1).ToString("yyyy-MM-dd") & " 00:00:01", Export(Due))
         Assert.Equal("0", Row(Other)(0))
     End Sub
 
@@ -44,17 +43,26 @@ Public Class PassTests
     <Fact>
     Public Sub MissingReportFileKeepsTheRowUnsentWithItsError()
         Dim Title = Schedule("", "Parm1, Value1, Site", "'IDSite', '5', 'North'", "Once, MailGroup", "1, 'ops@example.com'", "missing.rpt")
+        Dim NoParameter = Schedule("", "Parm1, Value1, Days, Site", "'Other', '5', 7, 'North'", "WeekDay, MailGroup", CInt(Today.DayOfWeek) + 1 & ", 'ops@example.com'")
         RunOnce()
         Dim Result = Row(Title)
         Assert.Equal("0", Result(0))
         Assert.StartsWith("REPORT ERROR 8: ", Result(1))
+        Assert.Equal("0", Result(2))
+        Result = Row(NoParameter)
+        Assert.Equal("0", Result(0))
+        Assert.Contains("'Length'", Result(1))
         Assert.Equal("0", Result(2))
     End Sub
 
     <Fact>
     Public Sub MailGoesToEachAddressOfTheGroupWithBccAndTheExportAttached()
         Dim Title = Schedule("IDSite", "Parm1, Value1, Site", "'IDSite', '5', 'North'", "Once, MailGroup, MailBCC", "1, 'a@example.com;b@example.com', 'boss@example.com'")
+        Dim BadAddress = Schedule("IDSite", "Parm1, Value1, Site", "'IDSite', '5', 'North'", "Once, MailGroup", "1, 'ops.example.com'")
         RunOnce()
+        Dim Failed = Row(BadAddress)
+        Assert.Equal("0", Failed(0))
+        Assert.Contains("FormatException", Failed(1))
         Dim Text = Mail(Title)
         Assert.Contains("Subject: PelleRio " & Title & " for Site: North" & vbLf, Text)
         Assert.Contains("To: a@example.com, b@example.com" & vbLf, Text)

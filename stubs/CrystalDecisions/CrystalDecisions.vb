@@ -1,7 +1,8 @@
 ' Plain stand-in for the Crystal Reports runtime (a renderer, not rebuilt here): the members
 ' PortalReport calls. A report file here is a text file that names its parameters, one a line.
 ' ExportToDisk refuses a report with a parameter left without a value, and otherwise writes a small
-' text file naming the report and each parameter with its values, in place of the rendered document.
+' text file naming the report and each parameter with its values (a date as yyyy-MM-dd HH:mm:ss), in
+' place of the rendered document.
 Imports System.Collections.Generic
 Imports System.IO
 
@@ -59,7 +60,7 @@ Namespace CrystalReports.Engine
             Next
             Dim Lines As New List(Of String) From {"Report: " & FileName, "Format: " & FormatType.ToString()}
             For Each Item In Fields
-                Lines.Add(Item.Key & ": " & String.Join(";", Item.Value.CurrentValues.Values))
+                Lines.Add(Item.Key & ": " & String.Join(";", Item.Value.CurrentValues.Values.Select(Function(Value) If(TypeOf Value Is Date, CDate(Value).ToString("yyyy-MM-dd HH:mm:ss"), Value))))
             Next
             File.WriteAllLines(Path, Lines)
         End Sub

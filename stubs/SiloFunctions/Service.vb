@@ -56,11 +56,11 @@ Module Service
         Dim DES As New TripleDESCryptoServiceProvider With {.Mode = CipherMode.ECB}
         DES.Key = New MD5CryptoServiceProvider().ComputeHash(Encoding.ASCII.GetBytes(Key))
         If Encrypt Then
-            Dim Plain = Encoding.ASCII.GetBytes(Text)
+            Dim Plain = Encoding.UTF8.GetBytes(Text)
             Return Convert.ToBase64String(DES.CreateEncryptor().TransformFinalBlock(Plain, 0, Plain.Length))
         End If
         Dim Sealed = Convert.FromBase64String(Text)
-        Return Encoding.ASCII.GetString(DES.CreateDecryptor().TransformFinalBlock(Sealed, 0, Sealed.Length))
+        Return Encoding.UTF8.GetString(DES.CreateDecryptor().TransformFinalBlock(Sealed, 0, Sealed.Length))
     End Function
 
     ' T-SQL that MariaDB lacks: GETDATE() and DATEPART(dw, x); Sunday is 1 in both numberings.
