@@ -52,7 +52,6 @@ Public Class FunctionBas
                 DSet = RecordsetFromXMLString(sXML, OriginalSQL)
             End If
         Catch ex As Exception
-            sXML = sXML
             Feedback(ex.Message)
         End Try
         Return DSet
@@ -98,7 +97,6 @@ Public Class FunctionBas
 
     Function ExecuteCommand(SQL As String, Optional Product As String = "") As String
         Dim ReturnText As String = ""
-        Dim OriginalSQL As String = SQL
         Try
             ConnectServer()
             SQL = SQL.Replace("NaN", "0")
@@ -168,7 +166,6 @@ Public Class FunctionBas
         Dim ReturnText As String = ""
         Try
             Dim CrystalReport As New ReportDocument
-            Dim DBName As String = ""
             Dim ParamNames As String() = RawParamNames.Split(";")
             Dim ParamValues As String() = RawParamValues.Split(";")
 
@@ -213,12 +210,9 @@ Public Class FunctionBas
                 End Try
             Next
             Try
-                Dim crDiskFileDestinationOptions As DiskFileDestinationOptions
                 Dim crFormatTypeOption As ExportFormatType
 
-                crFormatTypeOption = New ExportFormatType
                 crFormatTypeOption = ExportFormatType.PortableDocFormat
-                Dim ReportPathFile As String = ""
                 Dim ExportPath As String = "D:\Projects\ActiveTrack\Exports\" & FileName & ".pdf"
                 If Not System.IO.Directory.Exists("D:\Projects\ActiveTrack\Exports") Then
                     System.IO.Directory.CreateDirectory("D:\Projects\ActiveTrack\Exports")

@@ -12,9 +12,6 @@ Namespace [Shared]
         PortableDocFormat
     End Enum
 
-    Public Class DiskFileDestinationOptions
-    End Class
-
 End Namespace
 
 Namespace CrystalReports.Engine
