@@ -178,9 +178,9 @@ Public Class FunctionBas
                 ReturnText = ReturnText & "REPORT ERROR 8: " & ex.Message
             End Try
             Try
-                Dim Server As String = "sa"
-                Dim User As String = "<db-password>"
-                CrystalReport.SetDatabaseLogon(Server, User)
+                Dim User As String = "sa"
+                Dim Password As String = "<db-password>"
+                CrystalReport.SetDatabaseLogon(User, Password)
             Catch ex As Exception
                 ReturnText = ReturnText & "REPORT ERROR 9: " & ex.Message
             End Try
@@ -198,8 +198,8 @@ Public Class FunctionBas
                             CrystalReport.ParameterFields(PN).CurrentValues.AddValue(dt)
                         Else
                             If Left(PN, 2) = "ID" Then
-                                Dim dt As Double = PV
-                                CrystalReport.ParameterFields(PN).CurrentValues.AddValue(dt)
+                                Dim ID As Double = PV
+                                CrystalReport.ParameterFields(PN).CurrentValues.AddValue(ID)
                             Else
                                 CrystalReport.ParameterFields(PN).CurrentValues.AddValue(PV)
                             End If
@@ -233,7 +233,7 @@ Public Class FunctionBas
 
     End Function
 
-    Public Function SendMail(Recipient As String, MailBCC As String, Body As String, Subject As String, IDSchedule As String, MyClient As String, DocPath As String) As String
+    Public Function SendMail(Recipient As String, MailBCC As String, Body As String, Subject As String, IDReportschedulers As String, MyClient As String, DocPath As String) As String
 
 
         Try
@@ -276,7 +276,7 @@ Public Class FunctionBas
             Return RetVal
         Catch ex As Exception
 
-            ExecuteCommand("Update Reportschedulers set Message='" & CleanString(ex.ToString) & "' where IDReportschedulers='" & CleanString(IDSchedule) & "'", MyClient)
+            ExecuteCommand("Update Reportschedulers set Message='" & CleanString(ex.ToString) & "' where IDReportschedulers='" & CleanString(IDReportschedulers) & "'", MyClient)
             Return ex.ToString
         End Try
 

@@ -222,7 +222,7 @@ Module Module1
     ''' means weekly, anything else means monthly. Any exception, including CInt on a non-numeric
     ''' TotalDays or Days, ends the call, and its message goes to the row as for a failed report.
     ''' </summary>
-    Private Sub GetReport(ByVal MyClient As String, ByVal ReportName As String, ByVal MailBCC As String, ByVal Parm1 As String, ByVal Value1 As String, ByVal Parm2 As String, ByVal Value2 As String, ByVal Parm3 As String, ByVal Value3 As String, ByVal Parm4 As String, ByVal Value4 As String, ByVal Parm5 As String, ByVal Value5 As String, ByVal Parm6 As String, ByVal Value6 As String, ByVal IDSchedule As String, ByVal Days As String, ByVal Once As String, ByVal TotalDays As String, ByVal MailGroup As String, ByVal Site As String)
+    Private Sub GetReport(ByVal MyClient As String, ByVal ReportName As String, ByVal MailBCC As String, ByVal Parm1 As String, ByVal Value1 As String, ByVal Parm2 As String, ByVal Value2 As String, ByVal Parm3 As String, ByVal Value3 As String, ByVal Parm4 As String, ByVal Value4 As String, ByVal Parm5 As String, ByVal Value5 As String, ByVal Parm6 As String, ByVal Value6 As String, ByVal IDReportschedulers As String, ByVal Days As String, ByVal Once As String, ByVal TotalDays As String, ByVal MailGroup As String, ByVal Site As String)
         Try
             Dim Reports As New ReportingService.SiloFunctions
             ' The report file is found by looking up the Path column of ReportsView by Title.
@@ -569,25 +569,25 @@ Module Module1
 
                 ' The export URL prefix is replaced with the local export folder, so the mail step
                 ' gets a file path. A return without that prefix passes through unchanged.
-                Dim Mailed = Tools.SendMail(MailGroup, MailBCC, "Please view a " & ReportType & " scheduled report from PelleRio Portal" & "<br>" & "Regards,", "PelleRio " & ReportName & " for Site: " & Site, IDSchedule, MyClient, ret.Replace("http://192.168.10.21:81/Exports/", "D:\Projects\ActiveTrack\Exports\"))
+                Dim Mailed = Tools.SendMail(MailGroup, MailBCC, "Please view a " & ReportType & " scheduled report from PelleRio Portal" & "<br>" & "Regards,", "PelleRio " & ReportName & " for Site: " & Site, IDReportschedulers, MyClient, ret.Replace("http://192.168.10.21:81/Exports/", "D:\Projects\ActiveTrack\Exports\"))
                 ' Sent=1 keeps the row out of later passes until its reset query clears it.
                 ' One-offs are never reset, since both resets require Once=0. A mail that did not
                 ' go out is recorded like a failed report.
                 If Mailed = "OK" Then
-                    Tools.ExecuteCommand("Update Reportschedulers set Sent=1,Message='-',SentTime='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',Progress='0' where IDReportschedulers='" & IDSchedule & "'", MyClient)
+                    Tools.ExecuteCommand("Update Reportschedulers set Sent=1,Message='-',SentTime='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',Progress='0' where IDReportschedulers='" & IDReportschedulers & "'", MyClient)
                 Else
-                    Tools.ExecuteCommand("Update Reportschedulers set Message='" & Tools.CleanString(Mailed, False, False, False) & "',SentTime='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',Progress='0' where IDReportschedulers='" & IDSchedule & "'", MyClient)
+                    Tools.ExecuteCommand("Update Reportschedulers set Message='" & Tools.CleanString(Mailed, False, False, False) & "',SentTime='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',Progress='0' where IDReportschedulers='" & IDReportschedulers & "'", MyClient)
                 End If
             Else
                 ' On failure Sent stays 0 and the error text goes to Message. The row is then
                 ' retried on every pass while it still matches its select; for monthly and weekly
                 ' rows that is until the day changes.
-                Tools.ExecuteCommand("Update Reportschedulers set Message='" & Tools.CleanString(ret, False, False, False) & "',SentTime='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',Progress='0' where IDReportschedulers='" & IDSchedule & "'", MyClient)
+                Tools.ExecuteCommand("Update Reportschedulers set Message='" & Tools.CleanString(ret, False, False, False) & "',SentTime='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',Progress='0' where IDReportschedulers='" & IDReportschedulers & "'", MyClient)
             End If
 
             GC.Collect()
         Catch ex As Exception
-            Tools.ExecuteCommand("Update Reportschedulers set Message='" & Tools.CleanString(ex.Message, False, False, False) & "',SentTime='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',Progress='0' where IDReportschedulers='" & IDSchedule & "'", MyClient)
+            Tools.ExecuteCommand("Update Reportschedulers set Message='" & Tools.CleanString(ex.Message, False, False, False) & "',SentTime='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',Progress='0' where IDReportschedulers='" & IDReportschedulers & "'", MyClient)
         End Try
     End Sub
 End Module
