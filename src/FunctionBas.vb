@@ -263,7 +263,7 @@ Public Class FunctionBas
                 .Subject = Subject
                 .From = New System.Net.Mail.MailAddress("noreply@mailer.example")
             End With
-            If MailBCC = "-" = False Then
+            If MailBCC <> "-" Then
                 mail.Bcc.Add(MailBCC)
             End If
             Try

@@ -550,7 +550,7 @@ Module Module1
             ' day-month-year-hour-minute-second stamp. For example, "Site Summary" gives
             ' "Site_Summary_" plus the stamp. Two runs of one title in the same second produce the
             ' same name.
-            Dim fname = ReportName.ToString().Replace(" ", "_") & "_" & Format(Now(), "ddMMyyyyHHmmss")
+            Dim fname = ReportName.Replace(" ", "_") & "_" & Format(Now(), "ddMMyyyyHHmmss")
             ret = Tools.PortalReport(Path, fname, Parms, Vals)
 
             ' Success is judged by text only: a return containing "error" in any case counts as
